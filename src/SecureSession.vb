@@ -51,6 +51,7 @@ Class SecureSession
     Public Sub SessionInitialize(ByVal clientid As Integer, ByVal siteid As Integer, ByVal priceid As Integer, ByVal password As String)
         Dim url As String
         url = "https://stats.slimcd.com"
+        If My.Settings.ServerURL <> "" Then url = My.Settings.ServerURL
         CreateSessionURL = url + "/soft/createsession.asp"
         CheckSessionURL = url + "/soft/checksession.asp"
         ShowSessionURL = url + "/soft/showsession.asp"

@@ -42,6 +42,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8088")>  _
+        Public ReadOnly Property ServerURL() As String
+            Get
+                Return CType(Me("ServerURL"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
