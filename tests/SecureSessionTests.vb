@@ -67,8 +67,8 @@ Public Class SecureSessionTests
 
     <Fact>
     Public Sub CheckSession_MarksAnUnreadableReplyAsError()
-        Dim session As SecureSession = Created()
         Global.SecureSessionVBClasses.My.MySettings.Default("ServerURL") = "http://127.0.0.1:1"
+        Dim session As New SecureSession
         session.SessionInitialize(1001, 2, 3, "secret")
         session.CheckSession(0, "no")
         Assert.Equal("Error", session.replytext)
