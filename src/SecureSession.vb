@@ -80,9 +80,9 @@ Class SecureSession
         data = data & "&password=" & URLEncode(SessionPassword)
         data = data & "&formname=" & URLEncode(formname)
         data = data & "&transtype=" & URLEncode(transtype)
-        ' FormatNumber is called with the leading digit, parentheses and grouping all off. For
-        ' example, 1234.5 gives "1234.50", 0.5 gives ".50" and -5 gives "-5.00".
-        data = data & "&amount=" & URLEncode(FormatNumber(Amount, 2, TriState.False, TriState.False, TriState.False))
+        ' Two decimals with a point whatever the regional setting, and no leading digit or grouping.
+        ' For example, 1234.5 gives "1234.50", 0.5 gives ".50" and -5 gives "-5.00".
+        data = data & "&amount=" & URLEncode(Amount.ToString("#.00", Globalization.CultureInfo.InvariantCulture))
         data = data & "&first_name=" & URLEncode(first_name)
         data = data & "&last_name=" & URLEncode(last_name)
         data = data & "&address=" & URLEncode(address)

@@ -37,6 +37,16 @@ Public Class SecureSessionTests
         Assert.Equal("FAIL", refused.replytext)
         Assert.Equal("Wrong password", refused.description)
         Assert.Equal("", refused.SessionID)
+
+        ' The amount reaches the server with a point whatever the regional setting.
+        Dim culture As Globalization.CultureInfo = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim german As SecureSession = Created()
+            Assert.Contains("Shop: 1234.50 for", New Net.WebClient().DownloadString(german.ShowSessionURL & "?sessionid=" & german.SessionID))
+        Finally
+            Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
