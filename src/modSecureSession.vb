@@ -25,7 +25,7 @@ Module modSecureSession
 
     Function HTTPTimedPost(ByVal sURL As String, ByVal PostData As String, Seconds As Integer) As String
         Dim myWebRequest As Net.HttpWebRequest
-        Dim myWebResponse As Net.HttpWebResponse
+        Dim myWebResponse As Net.HttpWebResponse = Nothing
         Dim myReader As IO.StreamReader
         Dim PostStream As IO.Stream
         Dim bytes() As Byte
@@ -45,15 +45,15 @@ Module modSecureSession
             ' This must be set before GetRequestStream is called.
             myWebRequest.ContentLength = bytes.Length
 
-            PostStream = myWebRequest.GetRequestStream()
-            PostStream.Write(bytes, 0, bytes.Length)
-            PostStream.Close()
-
             ' Clamps the limit to 1..600 seconds before converting to milliseconds, so 0 becomes
-            ' 1000 ms and 30 becomes 30000 ms.
+            ' 1000 ms and 30 becomes 30000 ms. It is set before the connection is opened.
             If Seconds < 1 Then Seconds = 1
             If Seconds > 600 Then Seconds = 600
             myWebRequest.Timeout = Seconds * 1000
+
+            PostStream = myWebRequest.GetRequestStream()
+            PostStream.Write(bytes, 0, bytes.Length)
+            PostStream.Close()
 
 
             myWebResponse = myWebRequest.GetResponse()
@@ -63,9 +63,15 @@ Module modSecureSession
             sResult = myReader.ReadToEnd
             PostStream.Close()
 
+        Catch ex As Net.WebException
+            ' An error status still carries a response, which holds the connection until closed.
+            If ex.Response IsNot Nothing Then ex.Response.Close()
+            Debug.WriteLine(ex.Message)
         Catch ex As Exception
 
             Debug.WriteLine(ex.Message)
+        Finally
+            If myWebResponse IsNot Nothing Then myWebResponse.Close()
         End Try
 
         myWebRequest = Nothing
