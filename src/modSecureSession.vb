@@ -11,7 +11,7 @@ Module modSecureSession
                 Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
                 WebClient.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                sResult = System.Text.Encoding.ASCII.GetString(WebClient.UploadData(sURL, "POST", System.Text.Encoding.ASCII.GetBytes(sPostData)))
+                sResult = System.Text.Encoding.UTF8.GetString(WebClient.UploadData(sURL, "POST", System.Text.Encoding.ASCII.GetBytes(sPostData)))
 
             End Using
         Catch ex As Net.WebException
@@ -88,15 +88,17 @@ Module modSecureSession
         ' Walks one-based positions until it passes the end, so an empty string returns "".
         Do Until CurChr - 1 = Len(StringToEncode)
             c = Mid(StringToEncode, CurChr, 1)
-            Select Case Asc(c)
+            Select Case AscW(c)
                 Case 48 To 57, 65 To 90, 97 To 122
                     TempAns = TempAns & c
                 Case 32
                     TempAns = TempAns & "+"
                 Case Else
-                    ' Writes two hex digits per character, left padded with zero, so a tab (9)
-                    ' becomes "%09".
-                    TempAns = TempAns & "%" & Right("00" & Hex(Asc(c)), 2)
+                    ' Writes two hex digits per UTF-8 byte of the character, left padded with zero,
+                    ' so a tab (9) becomes "%09" and U+00E9 becomes "%C3%A9".
+                    For Each b As Byte In System.Text.Encoding.UTF8.GetBytes(c)
+                        TempAns = TempAns & "%" & Right("00" & Hex(b), 2)
+                    Next
             End Select
             CurChr = CurChr + 1
         Loop
