@@ -133,8 +133,8 @@ Class SecureSession
         gateid = ""
         avsreply = ""
         cvv2reply = ""
-        approvedamt = CStr(0)
-        tip = CStr(0)
+        approvedamt = "0"
+        tip = "0"
         declinestr = ""
         bal = ""
         last4 = ""
